@@ -150,7 +150,7 @@ Public Class MyRibbon
     End Sub
 
     Sub Button4_Click(control As IRibbonControl)
-        Dim message As New Text.StringBuilder
+        Dim message As New System.Text.StringBuilder
 
         message.AppendLine("MarketValues")
         message.AppendLine("Versione: 1.0.11")
