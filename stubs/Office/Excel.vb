@@ -185,6 +185,12 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        Public ReadOnly Property Columns As Range
+            Get
+                Return New Range(sheet, Top, Left, Bottom, Right, "Columns")
+            End Get
+        End Property
+
         Public ReadOnly Property Count As Integer
             Get
                 If indexing = "Rows" Then Return Bottom - Top + 1
@@ -196,6 +202,12 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Row As Integer
             Get
                 Return Top
+            End Get
+        End Property
+
+        Public ReadOnly Property Column As Integer
+            Get
+                Return Left
             End Get
         End Property
 
