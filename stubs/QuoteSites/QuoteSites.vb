@@ -57,15 +57,15 @@ Public Class QuoteSites
         {"EUROTLX-CERTIFICATE", {"/borsa/cw-e-certificates/eurotlx/dati-completi.html", "TLX"}}}
 
     ''' <summary>
-    ''' The label/value table of each kind of Borsa Italiana page: label=field, where a field ending
-    ''' in "+" shows its date after the price.
+    ''' The label/value table of each kind of Borsa Italiana page: label=field pairs parted by "|",
+    ''' where a field ending in "+" shows its date after the price.
     ''' </summary>
     Private Shared ReadOnly BorsaLabels As New Dictionary(Of String, String) From {
-        {"MOT", "Prezzo ultimo contratto=last;Data - Ora ultimo contratto=time;Volume ultimo=lastvol;Prezzo ufficiale=official;Prezzo di riferimento=reference;Volume totale=volume;Var %=var;Min oggi=mintoday;Max oggi=maxtoday;Min anno=minyear;Max anno=maxyear"},
-        {"TLX", "Prezzo ultimo contratto=last;Data - Ora ultimo contratto:=time;Quantit&agrave; ultimo contratto=lastvol;Prezzo di riferimento statico=reference;Prezzo di riferimento dinamico=reference;Volume giornaliero=volume;Var %=var;Min oggi=mintoday;Max oggi=maxtoday;Minimo dell'anno=minyear;Massimo dell'anno=maxyear"},
-        {"ETF", "Data - Ora ultimo contratto=time;Volume ultimo=lastvol;Prezzo ufficiale=official+;Prezzo di riferimento=reference+;Volume totale=volume;Var %=var;Min oggi=mintoday;Max oggi=maxtoday;Min anno=minyear;Max anno=maxyear"},
-        {"SHARE", "Prezzo ultimo contratto=last;Data - Ora ultimo contratto:=time;Quantit&agrave; ultimo=lastvol;Prezzo ufficiale=official+;Prezzo di riferimento=reference+;Quantit&agrave; totale=volume;Var %=var;Min oggi=mintoday;Max oggi=maxtoday;Min anno=minyear+;Max anno=maxyear+"},
-        {"SEDEX", "Prezzo ultimo contratto=last;Data - Ora ultimo contratto=time;Volume ultimo=lastvol;Prezzo ufficiale=official;Prezzo di riferimento=reference;Var %=var;Min oggi=mintoday;Max oggi=maxtoday;Min anno=minyear;Max anno=maxyear"}}
+        {"MOT", "Prezzo ultimo contratto=last|Data - Ora ultimo contratto=time|Volume ultimo=lastvol|Prezzo ufficiale=official|Prezzo di riferimento=reference|Volume totale=volume|Var %=var|Min oggi=mintoday|Max oggi=maxtoday|Min anno=minyear|Max anno=maxyear"},
+        {"TLX", "Prezzo ultimo contratto=last|Data - Ora ultimo contratto:=time|Quantit&agrave; ultimo contratto=lastvol|Prezzo di riferimento statico=reference|Prezzo di riferimento dinamico=reference|Volume giornaliero=volume|Var %=var|Min oggi=mintoday|Max oggi=maxtoday|Minimo dell'anno=minyear|Massimo dell'anno=maxyear"},
+        {"ETF", "Data - Ora ultimo contratto=time|Volume ultimo=lastvol|Prezzo ufficiale=official+|Prezzo di riferimento=reference+|Volume totale=volume|Var %=var|Min oggi=mintoday|Max oggi=maxtoday|Min anno=minyear|Max anno=maxyear"},
+        {"SHARE", "Prezzo ultimo contratto=last|Data - Ora ultimo contratto:=time|Quantit&agrave; ultimo=lastvol|Prezzo ufficiale=official+|Prezzo di riferimento=reference+|Quantit&agrave; totale=volume|Var %=var|Min oggi=mintoday|Max oggi=maxtoday|Min anno=minyear+|Max anno=maxyear+"},
+        {"SEDEX", "Prezzo ultimo contratto=last|Data - Ora ultimo contratto=time|Volume ultimo=lastvol|Prezzo ufficiale=official|Prezzo di riferimento=reference|Var %=var|Min oggi=mintoday|Max oggi=maxtoday|Min anno=minyear|Max anno=maxyear"}}
 
     ''' <summary>
     ''' The one stand-in of this process: https prefixes can be routed only once.
@@ -160,7 +160,7 @@ Public Class QuoteSites
         html.Append("<div><div><span><strong>" & q.Last.ToString("#,##0.00##", Ita) & "</strong></span></div></div>")
         html.Append("<div><span>Ultimo contratto</span><span><strong>" & q.Time.ToString("dd/MM/yy", Ita) & "&nbsp;" & q.Time.ToString("HH.mm.ss", Ita) & "</strong></span></div>")
         html.Append("</div></div></article></div></div></section></main></div><table class=""m-table -clear-m"">")
-        For Each pair In BorsaLabels(kind).Split(";"c)
+        For Each pair In BorsaLabels(kind).Split("|"c)
             Dim label As String = pair.Split("="c)(0), field As String = pair.Split("="c)(1)
             Dim value As String
             Select Case field.TrimEnd("+"c)
