@@ -345,9 +345,9 @@ Public Class Yahoo
         Try
             Dim lp As String = doc.DocumentNode.SelectSingleNode("//div[@class='container svelte-mgkamr']//fin-streamer[@data-field='regularMarketPrice']").InnerText
             Console.WriteLine(lp)
-            ' The dot becomes a comma, so Double.Parse needs a culture with a comma decimal
-            ' separator.
-            lp = lp.Replace(".", ",")
+            ' Thousands commas go and the dot becomes a comma (here and in the ranges and previous
+            ' close), so Double.Parse needs a culture with a comma decimal separator.
+            lp = lp.Replace(",", "").Replace(".", ",")
             Console.WriteLine(lp)
             lastPrice = Double.Parse(lp)
         Catch ex As Exception
@@ -374,12 +374,12 @@ Public Class Yahoo
             ' failed high parse is ignored and leaves 0.0.
             Dim aa As String() = dr.Split("-"c)
             Try
-                mintoday = Double.Parse(aa(0).Trim.Replace(".", ","))
+                mintoday = Double.Parse(aa(0).Trim.Replace(",", "").Replace(".", ","))
             Catch ex As Exception
                 returncode = 0
             End Try
             Try
-                maxToday = Double.Parse(aa(1).Trim.Replace(".", ","))
+                maxToday = Double.Parse(aa(1).Trim.Replace(",", "").Replace(".", ","))
             Catch ex As Exception
             End Try
             Console.WriteLine(mintoday)
@@ -395,12 +395,12 @@ Public Class Yahoo
             ' default.
             Dim aa As String() = yr.Split("-"c)
             Try
-                minyear = Double.Parse(aa(0).Trim.Replace(".", ","))
+                minyear = Double.Parse(aa(0).Trim.Replace(",", "").Replace(".", ","))
             Catch ex As Exception
                 returncode = 0
             End Try
             Try
-                maxyear = Double.Parse(aa(1).Trim.Replace(".", ","))
+                maxyear = Double.Parse(aa(1).Trim.Replace(",", "").Replace(".", ","))
             Catch ex As Exception
             End Try
             Console.WriteLine(minyear)
@@ -424,7 +424,7 @@ Public Class Yahoo
         Try
             Dim pc As String = doc.DocumentNode.SelectSingleNode("//fin-streamer[@data-field='regularMarketPreviousClose']").InnerText
             Console.WriteLine(pc)
-            pc = pc.Replace(".", ",")
+            pc = pc.Replace(",", "").Replace(".", ",")
             Console.WriteLine(pc)
             referencePrice = Double.Parse(pc)
         Catch ex As Exception

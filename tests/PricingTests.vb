@@ -107,11 +107,11 @@ Public Class PricingTests
 
     <Fact>
     Public Sub YahooQuote()
-        sites.Add("Yahoo", "AAPL", "", New Quote With {.Last = 195.5, .Reference = 194.25, .Volume = 45123456, .MinToday = 193.5, .MaxToday = 196.5,
-                  .MinYear = 164.08, .MaxYear = 199.62, .Variation = 0.64, .Time = Time})
-        Assert.Equal({Nothing, 195.5, "N/D", 0.64 / 100, "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", 45123456L,
-                      "N/D", 194.25, 193.5, 196.5, 164.08, 199.62, Math.Round(2 / 3, 2), Math.Round((195.5 - 164.08) / (199.62 - 164.08), 2), Nothing},
-                     Update("AAPL", "Yahoo", ""))
+        sites.Add("Yahoo", "AVGO", "", New Quote With {.Last = 1234.56, .Reference = 1220, .Volume = 3000000, .MinToday = 1210.5, .MaxToday = 1240,
+                  .MinYear = 800.1, .MaxYear = 1300, .Variation = 1.2, .Time = Time})
+        Assert.Equal({Nothing, 1234.56, "N/D", 1.2 / 100, "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", 3000000L,
+                      "N/D", 1220.0, 1210.5, 1240.0, 800.1, 1300.0, Math.Round((1234.56 - 1210.5) / (1240 - 1210.5), 2), Math.Round((1234.56 - 800.1) / (1300 - 800.1), 2), Nothing},
+                     Update("AVGO", "Yahoo", ""))
     End Sub
 
     <Fact>
