@@ -132,10 +132,9 @@ Public Class BorsaItaliana_BONDS
 
             Try
                 ' A missing label gives Nothing, and ToString then throws, so 0 means either
-                ' absent or unparsable. Double.Parse uses the thread culture. The page is
-                ' requested with lang=it, so a comma decimal such as "101,25" reads as 101.25 only
-                ' under a comma-decimal culture.
-                lastPrice = Double.Parse(ht.Item("PREZZO ULTIMO CONTRATTO").ToString)
+                ' absent or unparsable. The page is requested with lang=it, so every figure is
+                ' parsed in the Italian format: "101,25" reads as 101.25 whatever the thread culture.
+                lastPrice = Double.Parse(ht.Item("PREZZO ULTIMO CONTRATTO").ToString, Italian)
             Catch ex As Exception
                 lastPrice = 0
             End Try
@@ -153,13 +152,13 @@ Public Class BorsaItaliana_BONDS
                         lastdatetime = ParseDataeOra2(selectedNode.InnerText)
 
                     Case Else
-                        ' If the label is missing, the exception is swallowed and lastdatetime
-                        ' keeps the default Date. This is separate from the 2000-01-01 fallback
-                        ' the parsers use for bad numbers.
+                        ' If the label is missing, the time is reported unavailable. This is
+                        ' separate from the 2000-01-01 fallback the parsers use for bad numbers.
                         lastdatetime = ParseDataeOra(ht.Item("DATA - ORA ULTIMO CONTRATTO").ToString)
                 End Select
 
             Catch ex As Exception
+                LastDateTimeAvailable = False
             End Try
             logger.Debug("Last Price -> " + lastPrice.ToString)
 
@@ -169,9 +168,9 @@ Public Class BorsaItaliana_BONDS
                         ' The key must match the upper-cased cell text as stored, including the
                         ' entity form. The Double result is converted to Integer, so fractional
                         ' quantities are rounded.
-                        lastvolume = Double.Parse(ht.Item("QUANTIT&AGRAVE; ULTIMO CONTRATTO").ToString)
+                        lastvolume = Double.Parse(ht.Item("QUANTIT&AGRAVE; ULTIMO CONTRATTO").ToString, Italian)
                     Case Else
-                        lastvolume = Double.Parse(ht.Item("VOLUME ULTIMO").ToString)
+                        lastvolume = Double.Parse(ht.Item("VOLUME ULTIMO").ToString, Italian)
                 End Select
 
             Catch ex As Exception
@@ -180,7 +179,7 @@ Public Class BorsaItaliana_BONDS
             logger.Debug("Last volume -> " + lastvolume.ToString)
 
             Try
-                OfficialPrice = Double.Parse(ht.Item("PREZZO UFFICIALE").ToString)
+                OfficialPrice = Double.Parse(ht.Item("PREZZO UFFICIALE").ToString, Italian)
             Catch ex As Exception
                 OfficialPrice = 0
             End Try
@@ -194,14 +193,14 @@ Public Class BorsaItaliana_BONDS
                 Case "EUROTLX"
                     Try
                         ' EUROTLX labels its reference price differently from the MOT segments.
-                        referencePrice = Double.Parse(ht.Item("PREZZO DI RIFERIMENTO STATICO").ToString)
+                        referencePrice = Double.Parse(ht.Item("PREZZO DI RIFERIMENTO STATICO").ToString, Italian)
                     Catch ex As Exception
                         referencePrice = 0
                     End Try
 
                 Case Else
                     Try
-                        referencePrice = Double.Parse(ht.Item("PREZZO DI RIFERIMENTO").ToString)
+                        referencePrice = Double.Parse(ht.Item("PREZZO DI RIFERIMENTO").ToString, Italian)
                     Catch ex As Exception
                         referencePrice = 0
                     End Try
@@ -214,16 +213,15 @@ Public Class BorsaItaliana_BONDS
                 Case "EUROTLX"
                     Try
                         ' Dots are thousands separators and are removed first: "1.250.000" becomes
-                        ' 1250000. Int32.Parse fails above 2147483647 and yields 0, even though
-                        ' volume is a Long.
-                        volume = Int32.Parse(ht.Item("VOLUME GIORNALIERO").ToString.Replace(".", ""))
+                        ' 1250000, parsed as a Long like the field.
+                        volume = Long.Parse(ht.Item("VOLUME GIORNALIERO").ToString.Replace(".", ""))
                     Catch ex As Exception
                         volume = 0
                     End Try
 
                 Case Else
                     Try
-                        volume = Int32.Parse(ht.Item("VOLUME TOTALE").ToString.Replace(".", ""))
+                        volume = Long.Parse(ht.Item("VOLUME TOTALE").ToString.Replace(".", ""))
                     Catch ex As Exception
                         volume = 0
                     End Try
@@ -231,7 +229,7 @@ Public Class BorsaItaliana_BONDS
 
 
             Try
-                Variation = Double.Parse(ht.Item("VAR %").ToString)
+                Variation = Double.Parse(ht.Item("VAR %").ToString, Italian)
             Catch ex As Exception
                 Variation = 0
             End Try
@@ -247,12 +245,12 @@ Public Class BorsaItaliana_BONDS
                         bidvolume = 0
                     End Try
                     Try
-                        bidPrice = Double.Parse(document.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[2]").InnerText)
+                        bidPrice = Double.Parse(document.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[2]").InnerText, Italian)
                     Catch ex As Exception
                         bidPrice = 0
                     End Try
                     Try
-                        askPrice = Double.Parse(document.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[3]").InnerText)
+                        askPrice = Double.Parse(document.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[3]").InnerText, Italian)
                     Catch ex As Exception
                         askPrice = 0
                     End Try
@@ -270,12 +268,12 @@ Public Class BorsaItaliana_BONDS
                         bidvolume = 0
                     End Try
                     Try
-                        bidPrice = Double.Parse(document.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[4]").InnerText)
+                        bidPrice = Double.Parse(document.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[4]").InnerText, Italian)
                     Catch ex As Exception
                         bidPrice = 0
                     End Try
                     Try
-                        askPrice = Double.Parse(document.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[5]").InnerText)
+                        askPrice = Double.Parse(document.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[5]").InnerText, Italian)
                     Catch ex As Exception
                         askPrice = 0
                     End Try
@@ -288,14 +286,14 @@ Public Class BorsaItaliana_BONDS
 
 
             Try
-                mintoday = Double.Parse(ht.Item("MIN OGGI").ToString)
+                mintoday = Double.Parse(ht.Item("MIN OGGI").ToString, Italian)
             Catch ex As Exception
                 mintoday = 0
             End Try
             logger.Debug("Min today -> " + mintoday.ToString)
 
             Try
-                maxToday = Double.Parse(ht.Item("MAX OGGI").ToString)
+                maxToday = Double.Parse(ht.Item("MAX OGGI").ToString, Italian)
             Catch ex As Exception
                 maxToday = 0
             End Try
@@ -306,13 +304,13 @@ Public Class BorsaItaliana_BONDS
                     Try
                         ' EUROTLX uses full words for the yearly range labels. The other segments
                         ' use MIN ANNO and MAX ANNO.
-                        minyear = Double.Parse(ht.Item("MINIMO DELL'ANNO").ToString)
+                        minyear = Double.Parse(ht.Item("MINIMO DELL'ANNO").ToString, Italian)
                     Catch ex As Exception
                         minyear = 0
                     End Try
                 Case Else
                     Try
-                        minyear = Double.Parse(ht.Item("MIN ANNO").ToString)
+                        minyear = Double.Parse(ht.Item("MIN ANNO").ToString, Italian)
                     Catch ex As Exception
                         minyear = 0
                     End Try
@@ -323,13 +321,13 @@ Public Class BorsaItaliana_BONDS
             Select Case SegmentCode
                 Case "EUROTLX"
                     Try
-                        maxyear = Double.Parse(ht.Item("MASSIMO DELL'ANNO").ToString)
+                        maxyear = Double.Parse(ht.Item("MASSIMO DELL'ANNO").ToString, Italian)
                     Catch ex As Exception
                         maxyear = 0
                     End Try
                 Case Else
                     Try
-                        maxyear = Double.Parse(ht.Item("MAX ANNO").ToString)
+                        maxyear = Double.Parse(ht.Item("MAX ANNO").ToString, Italian)
                     Catch ex As Exception
                         maxyear = 0
                     End Try

@@ -152,14 +152,14 @@ Public Class BorsaItaliana_EQUITIES
                 Select Case SegmentCode
                     Case "AIM", "MTA", "STAR", "GLOBAL EQUITY MARKET", "EUROTLX-EQUITY", "SEDEX", "EUROTLX-CERTIFICATE"
                         ' A missing label makes ht(...) return Nothing and ToString throw, and
-                        ' each field's Catch then falls back to 0. Double.Parse follows the
-                        ' current culture's decimal and group separators.
-                        lastPrice = Double.Parse(ht("PREZZO ULTIMO CONTRATTO").ToString())
+                        ' each field's Catch then falls back to 0. Figures are parsed with the
+                        ' Italian decimal and group separators that the page shows.
+                        lastPrice = Double.Parse(ht("PREZZO ULTIMO CONTRATTO").ToString(), Italian)
                     Case "ETF", "ETC", "ETN"
                         ' The price is read from a fixed position in the page rather than from
                         ' the label table. If the layout moves, SelectSingleNode returns
                         ' Nothing and the price falls back to 0 with an error logged.
-                        lastPrice = CDbl(doc.DocumentNode.SelectSingleNode("//*[@id='fullcontainer']/main/section/div[4]/div[1]/article/div/div/div[2]/div/span[1]/strong").InnerText)
+                        lastPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//*[@id='fullcontainer']/main/section/div[4]/div[1]/article/div/div/div[2]/div/span[1]/strong").InnerText, Italian)
                 End Select
 
             Catch ex As Exception
@@ -174,8 +174,8 @@ Public Class BorsaItaliana_EQUITIES
                 Select Case SegmentCode
                     Case "ETF", "ETC", "ETN"
                         ' The label ends with a colon on some pages and not on others, so the
-                        ' key differs per segment. An exception escaping the parser leaves
-                        ' lastdatetime at DateTime.MinValue.
+                        ' key differs per segment. A missing label or node makes the time
+                        ' unavailable.
                         lastdatetime = ParseDataeOra(ht("DATA - ORA ULTIMO CONTRATTO").ToString())
                     Case "AIM", "MTA", "STAR", "GLOBAL EQUITY MARKET"
                         lastdatetime = ParseDataeOra(ht("DATA - ORA ULTIMO CONTRATTO:").ToString())
@@ -188,7 +188,7 @@ Public Class BorsaItaliana_EQUITIES
                     Case ""
                 End Select
             Catch ex As Exception
-
+                LastDateTimeAvailable = False
             End Try
             Log.Debug("lastDateTime -> " & lastdatetime)
             'lastvolume
@@ -199,14 +199,14 @@ Public Class BorsaItaliana_EQUITIES
                         ' A fractional value is rounded to the nearest integer, with halves to
                         ' even, so 2.5 becomes 2. A value beyond Integer range throws and
                         ' becomes 0.
-                        lastvolume = Double.Parse(ht("VOLUME ULTIMO").ToString)
+                        lastvolume = Double.Parse(ht("VOLUME ULTIMO").ToString, Italian)
                     Case "AIM", "MTA", "STAR", "GLOBAL EQUITY MARKET"
                         ' The label keeps its HTML entity, upper-cased with the rest, so the
                         ' key must be spelled QUANTIT&AGRAVE; and not with the accented
                         ' letter.
-                        lastvolume = Double.Parse(ht("QUANTIT&AGRAVE; ULTIMO").ToString)
+                        lastvolume = Double.Parse(ht("QUANTIT&AGRAVE; ULTIMO").ToString, Italian)
                     Case "EUROTLX-EQUITY", "EUROTLX-CERTIFICATE"
-                        lastvolume = Double.Parse(ht("QUANTIT&AGRAVE; ULTIMO CONTRATTO").ToString)
+                        lastvolume = Double.Parse(ht("QUANTIT&AGRAVE; ULTIMO CONTRATTO").ToString, Italian)
                 End Select
             Catch ex As Exception
                 lastvolume = 0
@@ -216,7 +216,7 @@ Public Class BorsaItaliana_EQUITIES
             Try
                 Select Case SegmentCode
                     Case "SEDEX"
-                        OfficialPrice = Double.Parse(ht("PREZZO UFFICIALE").ToString)
+                        OfficialPrice = Double.Parse(ht("PREZZO UFFICIALE").ToString, Italian)
                     Case Else
                         ' ParsePrezzoData keeps only the number before the first space. The
                         ' SEDEX value is parsed whole instead.
@@ -230,9 +230,9 @@ Public Class BorsaItaliana_EQUITIES
             Try
                 Select Case SegmentCode
                     Case "EUROTLX-EQUITY", "EUROTLX-CERTIFICATE"
-                        referencePrice = Double.Parse(ht("PREZZO DI RIFERIMENTO DINAMICO").ToString)
+                        referencePrice = Double.Parse(ht("PREZZO DI RIFERIMENTO DINAMICO").ToString, Italian)
                     Case "SEDEX"
-                        referencePrice = Double.Parse(ht("PREZZO DI RIFERIMENTO").ToString)
+                        referencePrice = Double.Parse(ht("PREZZO DI RIFERIMENTO").ToString, Italian)
                     Case Else
                         referencePrice = ParsePrezzoData(ht("PREZZO DI RIFERIMENTO").ToString)
                 End Select
@@ -247,13 +247,12 @@ Public Class BorsaItaliana_EQUITIES
                 Select Case SegmentCode
                     Case "AIM", "MTA", "STAR", "GLOBAL EQUITY MARKET"
                         ' Dots are removed as thousands separators, so "1.234.567" becomes
-                        ' 1234567. Integer.Parse throws above 2,147,483,647, and that total
-                        ' then ends up as 0 even though the field is a Long.
-                        volume = Integer.Parse(ht("QUANTIT&AGRAVE; TOTALE").ToString.Replace(".", ""))
+                        ' 1234567, parsed as a Long like the field.
+                        volume = Long.Parse(ht("QUANTIT&AGRAVE; TOTALE").ToString.Replace(".", ""))
                     Case "ETF", "ETC", "ETN"
-                        volume = Integer.Parse(ht("VOLUME TOTALE").ToString.Replace(".", ""))
+                        volume = Long.Parse(ht("VOLUME TOTALE").ToString.Replace(".", ""))
                     Case "EUROTLX-EQUITY", "EUROTLX-CERTIFICATE"
-                        volume = Integer.Parse(ht("VOLUME GIORNALIERO").ToString.Replace(".", ""))
+                        volume = Long.Parse(ht("VOLUME GIORNALIERO").ToString.Replace(".", ""))
                     Case "SEDEX"
                         volume = 0
                     Case Else
@@ -267,7 +266,7 @@ Public Class BorsaItaliana_EQUITIES
             Try
 
                 ' The same label is looked up for every segment.
-                Variation = Double.Parse(ht("VAR %").ToString())
+                Variation = Double.Parse(ht("VAR %").ToString(), Italian)
 
             Catch ex As Exception
                 Variation = 0
@@ -284,12 +283,12 @@ Public Class BorsaItaliana_EQUITIES
                         bidvolume = 0
                     End Try
                     Try
-                        bidPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[2]").InnerText)
+                        bidPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[2]").InnerText, Italian)
                     Catch ex As Exception
                         bidPrice = 0
                     End Try
                     Try
-                        askPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[3]").InnerText)
+                        askPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[3]").InnerText, Italian)
                     Catch ex As Exception
                         askPrice = 0
                     End Try
@@ -306,12 +305,12 @@ Public Class BorsaItaliana_EQUITIES
                         bidvolume = 0
                     End Try
                     Try
-                        bidPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[4]").InnerText)
+                        bidPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[4]").InnerText, Italian)
                     Catch ex As Exception
                         bidPrice = 0
                     End Try
                     Try
-                        askPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[5]").InnerText)
+                        askPrice = Double.Parse(doc.DocumentNode.SelectSingleNode("//table[@class='m-table -responsive -clear-m']/tbody/tr[1]/td[5]").InnerText, Italian)
                     Catch ex As Exception
                         askPrice = 0
                     End Try
@@ -324,13 +323,13 @@ Public Class BorsaItaliana_EQUITIES
             End Select
 
             Try
-                mintoday = Double.Parse(ht("MIN OGGI").ToString)
+                mintoday = Double.Parse(ht("MIN OGGI").ToString, Italian)
             Catch ex As Exception
                 mintoday = 0
             End Try
             Log.Debug("Min today -> " & mintoday)
             Try
-                maxToday = Double.Parse(ht("MAX OGGI").ToString)
+                maxToday = Double.Parse(ht("MAX OGGI").ToString, Italian)
             Catch ex As Exception
                 maxToday = 0
             End Try
@@ -341,11 +340,11 @@ Public Class BorsaItaliana_EQUITIES
                     Case "AIM", "MTA", "STAR", "GLOBAL EQUITY MARKET"
                         minyear = ParsePrezzoData(ht("MIN ANNO").ToString)
                     Case "ETF", "ETC", "ETN"
-                        minyear = Double.Parse(ht("MIN ANNO").ToString)
+                        minyear = Double.Parse(ht("MIN ANNO").ToString, Italian)
                     Case "EUROTLX-EQUITY", "EUROTLX-CERTIFICATE"
-                        minyear = Double.Parse(ht("MINIMO DELL'ANNO").ToString)
+                        minyear = Double.Parse(ht("MINIMO DELL'ANNO").ToString, Italian)
                     Case "SEDEX"
-                        minyear = Double.Parse(ht("MIN ANNO").ToString)
+                        minyear = Double.Parse(ht("MIN ANNO").ToString, Italian)
                     Case Else
                 End Select
             Catch ex As Exception
@@ -357,11 +356,11 @@ Public Class BorsaItaliana_EQUITIES
                     Case "AIM", "MTA", "STAR", "GLOBAL EQUITY MARKET"
                         maxyear = ParsePrezzoData(ht("MAX ANNO").ToString)
                     Case "ETF", "ETC", "ETN"
-                        maxyear = Double.Parse(ht("MAX ANNO").ToString)
+                        maxyear = Double.Parse(ht("MAX ANNO").ToString, Italian)
                     Case "EUROTLX-EQUITY", "EUROTLX-CERTIFICATE"
-                        maxyear = Double.Parse(ht("MASSIMO DELL'ANNO").ToString)
+                        maxyear = Double.Parse(ht("MASSIMO DELL'ANNO").ToString, Italian)
                     Case "SEDEX"
-                        maxyear = Double.Parse(ht("MAX ANNO").ToString)
+                        maxyear = Double.Parse(ht("MAX ANNO").ToString, Italian)
                     Case Else
                 End Select
             Catch ex As Exception
@@ -432,7 +431,7 @@ Public Class BorsaItaliana_EQUITIES
 
     ''' <summary>
     ''' Turns &amp;nbsp; into a space and parses only the text before the first space, so "3,25
-    ''' xyz" gives 3.25 under a culture with comma decimals. A text with no space makes IndexOf
+    ''' xyz" gives 3.25, read in the Italian format. A text with no space makes IndexOf
     ''' return -1 and Substring throw outside the inner Try, so that exception reaches the
     ''' caller. Only an unparsable number returns 0 here.
     ''' </summary>
@@ -441,7 +440,7 @@ Public Class BorsaItaliana_EQUITIES
         val = val.Substring(0, val.IndexOf(" ")).Trim
         Dim l As Double
         Try
-            l = Double.Parse(val)
+            l = Double.Parse(val, Italian)
         Catch ex As Exception
             l = 0
         End Try

@@ -131,10 +131,10 @@ Public Class EuroNext_BONDS
 
     ''' <summary>
     ''' English format to a number: thousands commas go and the dot becomes the comma that the
-    ''' current (Italian) culture reads as decimal separator.
+    ''' Italian format reads as decimal separator.
     ''' </summary>
     Private Shared Function ParseNumber(val As String) As Double
-        Return Double.Parse(val.Trim.Replace(",", "").Replace(".", ","))
+        Return Double.Parse(val.Trim.Replace(",", "").Replace(".", ","), Italian)
     End Function
 
     Public Function GetVolume() As Long Implements IMarketValues.GetVolume

@@ -67,40 +67,48 @@ Public Class Investing_EXCR
                 If cell.InnerText.Trim <> "" Then values.Add(cell.InnerText.Trim)
             Next
 
+            Dim found As Boolean = False
             For i As Integer = 0 To values.Count - 8 Step 8
                 If UCase(MarketCode) = UCase(values(i)) Then
+                    found = True
                     Try
-                        bidPrice = Double.Parse(values(i + 1).Replace(",", "").Replace(".", ","))
+                        bidPrice = Double.Parse(values(i + 1).Replace(",", "").Replace(".", ","), Italian)
                         lastPrice = bidPrice
                     Catch ex As Exception
                     End Try
                     Try
-                        askPrice = Double.Parse(values(i + 2).Replace(",", "").Replace(".", ","))
+                        askPrice = Double.Parse(values(i + 2).Replace(",", "").Replace(".", ","), Italian)
                     Catch ex As Exception
                     End Try
                     Try
-                        maxToday = Double.Parse(values(i + 3).Replace(",", "").Replace(".", ","))
+                        maxToday = Double.Parse(values(i + 3).Replace(",", "").Replace(".", ","), Italian)
                     Catch ex As Exception
                     End Try
                     Try
-                        mintoday = Double.Parse(values(i + 4).Replace(",", "").Replace(".", ","))
+                        mintoday = Double.Parse(values(i + 4).Replace(",", "").Replace(".", ","), Italian)
                     Catch ex As Exception
                     End Try
                     Try
-                        Variation = Double.Parse(values(i + 6).Replace(",", "").Replace(".", ",").Replace("+", "").Replace("%", ""))
+                        Variation = Double.Parse(values(i + 6).Replace(",", "").Replace(".", ",").Replace("+", "").Replace("%", ""), Italian)
                     Catch ex As Exception
                     End Try
                     Try
+                        ' A time of 18:00 or later is after midnight here, where it is read: today. A
+                        ' day still to come (a December close read in January) is of last year.
                         If values(i + 7).Contains(":") Then
                             lastdatetime = DateTime.Today.Add(TimeSpan.Parse(values(i + 7))).AddHours(6)
+                            If lastdatetime.Date > DateTime.Today Then lastdatetime = lastdatetime.AddDays(-1)
                         Else
                             lastdatetime = DateTime.ParseExact(values(i + 7), "dd/MM", Globalization.CultureInfo.InvariantCulture)
+                            If lastdatetime > DateTime.Today Then lastdatetime = lastdatetime.AddYears(-1)
                         End If
                     Catch ex As Exception
                     End Try
                     Exit For
                 End If
             Next
+            ' A pair that no row names is the provider's error, so no zeros are written as its values.
+            If Not found Then returnMessage = "Strumento non trovato: " & MarketCode
         Catch ex As Exception
             logger.Error("Errore durante la ricerca dei valori di mercato per il cambio " & MarketCode)
             logger.Error("L'errore è il seguente: " & ex.Message)

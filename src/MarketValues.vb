@@ -67,13 +67,18 @@ Public Class Investing_IDX
         ' ServicePointManager is process-wide, so this applies TLS 1.2 to every later connection
         ' in the add-in. It must run before Load.
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        Dim doc As HtmlAgilityPack.HtmlDocument = web.Load(dataLink)
-        ' SelectNodes returns Nothing when no cell matches the class names, and the loop below
-        ' then throws out of the constructor. Errors from web.Load also propagate here, unlike in
-        ' Yahoo.
+        Dim doc As HtmlAgilityPack.HtmlDocument
+        ' A page that can't be loaded is reported as the provider's error.
+        Try
+            doc = web.Load(dataLink)
+        Catch ex As Exception
+            returnMessage = ex.Message
+            Exit Sub
+        End Try
+        ' SelectNodes returns Nothing when no cell matches the class names: no row is read then.
         Dim dataNode As HtmlNodeCollection = doc.DocumentNode.SelectNodes(XPathString)
         Dim result As Boolean
-        For i As Integer = 0 To dataNode.Count - 1
+        For i As Integer = 0 To If(dataNode?.Count, 0) - 1
             If dataNode.Item(i).InnerText.Trim <> "" Then
                 ' Empty cells are skipped here, and the stride of seven below depends on that.
                 filteredValues.Add(dataNode.Item(i).InnerText.Trim.Replace("&amp;", "&").Replace("derived", ""))
@@ -90,30 +95,30 @@ Public Class Investing_IDX
                 Console.WriteLine(i & " Last   -> " & filteredValues.Item(i + 1).ToString)
                 Try
                     ' Thousands commas are removed and the dot becomes a comma, so "4,512.30"
-                    ' becomes "4512,30". Double.Parse then needs a current culture with a comma
-                    ' decimal separator. Any failure leaves 0.0.
-                    lastPrice = Double.Parse(filteredValues.Item(i + 1).ToString.Replace(",", "").Replace(".", ","))
+                    ' becomes "4512,30", which Double.Parse reads in the Italian format. Any
+                    ' failure leaves 0.0.
+                    lastPrice = Double.Parse(filteredValues.Item(i + 1).ToString.Replace(",", "").Replace(".", ","), Italian)
                 Catch ex As Exception
                     lastPrice = 0.0
                 End Try
 
                 Console.WriteLine(i & " High   -> " & filteredValues.Item(i + 2).ToString)
                 Try
-                    maxToday = Double.Parse(filteredValues.Item(i + 2).ToString.Replace(",", "").Replace(".", ","))
+                    maxToday = Double.Parse(filteredValues.Item(i + 2).ToString.Replace(",", "").Replace(".", ","), Italian)
                 Catch ex As Exception
                     maxToday = 0.0
                 End Try
 
                 Console.WriteLine(i & " Low -   > " & filteredValues.Item(i + 3).ToString)
                 Try
-                    mintoday = Double.Parse(filteredValues.Item(i + 3).ToString.Replace(",", "").Replace(".", ","))
+                    mintoday = Double.Parse(filteredValues.Item(i + 3).ToString.Replace(",", "").Replace(".", ","), Italian)
                 Catch ex As Exception
                     mintoday = 0.0
                 End Try
 
                 Console.WriteLine(i & " var(%) -> " & filteredValues.Item(i + 5).ToString)
                 Try
-                    Variation = Double.Parse(filteredValues.Item(i + 5).ToString.Replace(",", "").Replace(".", ",").Replace("+", "").Replace("%", ""))
+                    Variation = Double.Parse(filteredValues.Item(i + 5).ToString.Replace(",", "").Replace(".", ",").Replace("+", "").Replace("%", ""), Italian)
                 Catch ex As Exception
                     Variation = 0.0
                 End Try
@@ -127,11 +132,12 @@ Public Class Investing_IDX
                         'Era ultima chiusura
                         Try
                             ' These string-to-Integer assignments rely on implicit conversion, and
-                            ' a non-numeric pair throws and is swallowed. The year is always taken
-                            ' from today.
+                            ' a non-numeric pair throws and is swallowed. The year is today's, or
+                            ' last year's for a day still to come (a December close read in January).
                             Dim dd As Integer = filteredValues.Item(i + 6).Substring(0, 2)
                             Dim mm As Integer = filteredValues.Item(i + 6).Substring(3, 2)
                             lastdatetime = New DateTime(DateTime.Today.Year, mm, dd, 0, 0, 0)
+                            If lastdatetime > DateTime.Today Then lastdatetime = lastdatetime.AddYears(-1)
                         Catch ex As Exception
 
                         End Try
@@ -141,11 +147,10 @@ Public Class Investing_IDX
                         'Trade la data di oggi
                         Try
                             Dim hh As Integer = filteredValues.Item(i + 6).Substring(0, 2)
-                            ' After this shift, a listed time of 18:00 or later gives an hour of
-                            ' 24 or more. New DateTime then throws, the catch swallows it and
-                            ' lastdatetime keeps its previous value. For example, "13:05:20"
-                            ' becomes 19:05:20 today.
-                            hh = hh + 6
+                            ' The site's time is six hours behind. A listed time of 18:00 or later
+                            ' falls after midnight here, where it is read, so it wraps to today's
+                            ' early hours: "13:05:20" becomes 19:05:20 and "19:00:00" 01:00:00.
+                            hh = (hh + 6) Mod 24
 
                             Dim mm As Integer = filteredValues.Item(i + 6).Substring(3, 2)
                             Dim ss As Integer = filteredValues.Item(i + 6).Substring(6, 2)
@@ -159,6 +164,8 @@ Public Class Investing_IDX
                 Exit For
             End If
         Next
+        ' A code that no row names is the provider's error, so no zeros are written as its values.
+        If Not result Then returnMessage = "Strumento non trovato: " & MarketCode
 
     End Sub
 
@@ -320,8 +327,8 @@ Public Class Yahoo
 
     Sub New(ByVal MarketCode As String)
         Dim doc As HtmlAgilityPack.HtmlDocument
-        ' If Load fails, doc stays Nothing and every block below fails inside its own Try, leaving
-        ' all fields at their defaults.
+        ' If Load fails, its error is the provider's message, and doc stays Nothing: every block
+        ' below fails inside its own Try, leaving all fields at their defaults.
         Try
             Dim dataLink As String = "https://finance.yahoo.com/quote/" & MarketCode & "/"
             Dim web As New HtmlWeb
@@ -329,6 +336,7 @@ Public Class Yahoo
             doc = web.Load(dataLink)
         Catch ex As Exception
             returncode = 1
+            returnMessage = ex.Message
         End Try
 
         Try
@@ -346,10 +354,10 @@ Public Class Yahoo
             Dim lp As String = doc.DocumentNode.SelectSingleNode("//div[@class='container svelte-mgkamr']//fin-streamer[@data-field='regularMarketPrice']").InnerText
             Console.WriteLine(lp)
             ' Thousands commas go and the dot becomes a comma (here and in the ranges and previous
-            ' close), so Double.Parse needs a culture with a comma decimal separator.
+            ' close), so Double.Parse reads the figure in the Italian format.
             lp = lp.Replace(",", "").Replace(".", ",")
             Console.WriteLine(lp)
-            lastPrice = Double.Parse(lp)
+            lastPrice = Double.Parse(lp, Italian)
         Catch ex As Exception
             returncode = 0
         End Try
@@ -362,7 +370,7 @@ Public Class Yahoo
             vp = vp.Replace("+", "")
             vp = vp.Replace(".", ",").Replace("%", "")
             Console.WriteLine(vp)
-            Variation = Double.Parse(vp)
+            Variation = Double.Parse(vp, Italian)
         Catch ex As Exception
             returncode = 0
         End Try
@@ -374,12 +382,12 @@ Public Class Yahoo
             ' failed high parse is ignored and leaves 0.0.
             Dim aa As String() = dr.Split("-"c)
             Try
-                mintoday = Double.Parse(aa(0).Trim.Replace(",", "").Replace(".", ","))
+                mintoday = Double.Parse(aa(0).Trim.Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
                 returncode = 0
             End Try
             Try
-                maxToday = Double.Parse(aa(1).Trim.Replace(",", "").Replace(".", ","))
+                maxToday = Double.Parse(aa(1).Trim.Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
             End Try
             Console.WriteLine(mintoday)
@@ -395,12 +403,12 @@ Public Class Yahoo
             ' default.
             Dim aa As String() = yr.Split("-"c)
             Try
-                minyear = Double.Parse(aa(0).Trim.Replace(",", "").Replace(".", ","))
+                minyear = Double.Parse(aa(0).Trim.Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
                 returncode = 0
             End Try
             Try
-                maxyear = Double.Parse(aa(1).Trim.Replace(",", "").Replace(".", ","))
+                maxyear = Double.Parse(aa(1).Trim.Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
             End Try
             Console.WriteLine(minyear)
@@ -414,9 +422,8 @@ Public Class Yahoo
             Console.WriteLine(vo)
             vo = vo.Replace(",", "")
             Console.WriteLine(vo)
-            ' Integer.Parse caps the volume at 2,147,483,647 even though the field is Long. A
-            ' larger figure throws and volume stays -1.
-            volume = Integer.Parse(vo)
+            ' Parsed as a Long, as an index's volume can pass 2,147,483,647.
+            volume = Long.Parse(vo)
         Catch ex As Exception
             returncode = 0
         End Try
@@ -426,7 +433,7 @@ Public Class Yahoo
             Console.WriteLine(pc)
             pc = pc.Replace(",", "").Replace(".", ",")
             Console.WriteLine(pc)
-            referencePrice = Double.Parse(pc)
+            referencePrice = Double.Parse(pc, Italian)
         Catch ex As Exception
             returncode = 0
         End Try

@@ -27,8 +27,8 @@ Public Class MorningStar
     Dim Variation As Double
     Dim psegmentcode As String
     ''' <summary>
-    ''' LastPrice, LastDateTime and Variation are reported available without checking the scrape, so
-    ''' a value that failed to parse is returned as its default (0 or the default Date).
+    ''' LastPrice, LastDateTime and Variation are available unless the page doesn't give them: a value
+    ''' that is missing or fails to parse turns its flag off, so Pricing writes "N/D" for it.
     ''' </summary>
     Dim LastPriceAvailable As Boolean = True
     Dim LastDateTimeAvailable As Boolean = True
@@ -67,28 +67,28 @@ Public Class MorningStar
             ' Each field has its own Try. A missing node (Nothing from SelectSingleNode) or
             ' unparsable text then loses only that field, not the others.
             Try
-                ' The parse uses the current culture after "EUR" is stripped, so "12,34 EUR"
-                ' becomes "12,34" and reads as 12.34 only under a comma-decimal culture.
-                lastPrice = Double.Parse(Doc.DocumentNode.SelectSingleNode("//table[@class='snapshotTextColor snapshotTextFontStyle snapshotTable overviewKeyStatsTable']//tr//td[@class='line text'][1]").InnerText.Replace("EUR", "").Trim())
+                ' The parse uses the Italian format after "EUR" is stripped, so "12,34 EUR"
+                ' becomes "12,34" and reads as 12.34.
+                lastPrice = Double.Parse(Doc.DocumentNode.SelectSingleNode("//table[@class='snapshotTextColor snapshotTextFontStyle snapshotTable overviewKeyStatsTable']//tr//td[@class='line text'][1]").InnerText.Replace("EUR", "").Trim(), Italian)
             Catch ex As Exception
                 lastPrice = 0.0
+                LastPriceAvailable = False
             End Try
             log.Debug("Last Price -> " & lastPrice)
 
             Try
-                ' The parse uses the current culture. On failure lastdatetime keeps the default
-                ' Date, which Pricing still writes.
-                lastdatetime = Date.Parse(Doc.DocumentNode.SelectSingleNode("//table[@class='snapshotTextColor snapshotTextFontStyle snapshotTable overviewKeyStatsTable']//tr//span[@class='heading'][1]").InnerText)
+                ' The date is shown in the Italian format (dd/mm/yyyy).
+                lastdatetime = Date.Parse(Doc.DocumentNode.SelectSingleNode("//table[@class='snapshotTextColor snapshotTextFontStyle snapshotTable overviewKeyStatsTable']//tr//span[@class='heading'][1]").InnerText, Italian)
             Catch ex As Exception
-
+                LastDateTimeAvailable = False
             End Try
 
             Try
                 ' This reads the first text cell of the third row with "%" removed, so the value
                 ' stays in percent units: "-1,25%" gives -1.25. Pricing divides it by 100.
-                Variation = Double.Parse(Doc.DocumentNode.SelectSingleNode("//table[@class='snapshotTextColor snapshotTextFontStyle snapshotTable overviewKeyStatsTable']//tr[3]//td[@class='line text'][1]").InnerText.Replace("%", "").Trim())
+                Variation = Double.Parse(Doc.DocumentNode.SelectSingleNode("//table[@class='snapshotTextColor snapshotTextFontStyle snapshotTable overviewKeyStatsTable']//tr[3]//td[@class='line text'][1]").InnerText.Replace("%", "").Trim(), Italian)
             Catch ex As Exception
-
+                VariationAvailable = False
             End Try
 
         Catch ex As Exception

@@ -50,6 +50,10 @@ Public Class Pricing
                     Case "Euronext"
                         If segmentCode = "MOT" Or segmentCode = "EUROTLX" Then
                             mktValue = New EuroNext_BONDS(instrumentCode, segmentCode)
+                        Else
+                            tempsheet.Cells(rownum, wlcolumns.STATUS) = "W"
+                            tempsheet.Cells(rownum, wlcolumns.MESSAGGIO) = "Mercato/segmento sconosciuto"
+                            Exit Sub
                         End If
                     Case "Morningstar"
                         mktValue = New MorningStar(instrumentCode, segmentCode)

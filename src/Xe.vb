@@ -61,7 +61,7 @@ Public Class Xe
             Try
                 ' "1.084231 US Dollars": the number before the first space.
                 Dim rate As String = doc.DocumentNode.SelectSingleNode("//p[span[@class='faded-digits']]").InnerText.Trim
-                lastPrice = Double.Parse(rate.Substring(0, rate.IndexOf(" ")).Replace(",", "").Replace(".", ","))
+                lastPrice = Double.Parse(rate.Substring(0, rate.IndexOf(" ")).Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
                 lastPrice = 0.0
             End Try

@@ -7,10 +7,12 @@ Imports Excel = Microsoft.Office.Interop.Excel
 ''' providers reading the quote-site stand-in.
 ''' </summary>
 Public Class PricingTests
+    Implements IDisposable
 
     Private host As OfficeHost
     Private ReadOnly sites As QuoteSites = QuoteSites.Start()
     Private Shared ReadOnly Time As Date = Date.Today.AddHours(10).AddMinutes(30)
+    Private ReadOnly startCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
 
     ''' <summary>
     ''' A quote with every figure, bid 101.2 inside today's range 100.8 - 101.6.
@@ -23,6 +25,18 @@ Public Class PricingTests
         Answering(DialogResult.OK, Sub() host = New OfficeHost())
         CType(host.Ribbon, MarketValues.MyRibbon).Button1_Click(Nothing)
         sites.Book.Clear()
+    End Sub
+
+    ''' <summary>
+    ''' The jobs run under each culture that Windows may format numbers in: the Italian one and an
+    ''' English, dot-decimal one.
+    ''' </summary>
+    Private Shared Sub UseCulture(name As String)
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo(name)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Threading.Thread.CurrentThread.CurrentCulture = startCulture
     End Sub
 
     Private ReadOnly Property Sheet As Excel.Worksheet
@@ -48,56 +62,71 @@ Public Class PricingTests
     Private Shared ReadOnly FullRow As Object() = {Nothing, 101.25, Time, 0.5 / 100, 5000, 20000, 101.2, 101.3 / 101.2 - 1, 101.3, 30000, 1250000L,
         101.1, 100.75, 100.8, 101.6, 98.5, 103.5, 0.5, 0.54, Nothing}
 
-    <Fact>
-    Public Sub BorsaItalianaBond()
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub BorsaItalianaBond(culture As String)
+        UseCulture(culture)
         sites.Add("Borsa Italiana", "IT0005045270", "BTP", Bond)
         Assert.Equal(FullRow, Update("IT0005045270", "Borsa Italiana", "BTP"))
         Assert.IsType(Of Date)(Sheet.Cells(2, 1).Value)
     End Sub
 
-    <Fact>
-    Public Sub BorsaItalianaShare()
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub BorsaItalianaShare(culture As String)
+        UseCulture(culture)
         sites.Add("Borsa Italiana", "IT0003128367", "MTA", Bond)
         Assert.Equal(FullRow, Update("IT0003128367", "Borsa Italiana", "MTA"))
     End Sub
 
-    <Fact>
-    Public Sub BorsaItalianaEtf()
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub BorsaItalianaEtf(culture As String)
+        UseCulture(culture)
         sites.Add("Borsa Italiana", "IE00B4L5Y983", "ETF", Bond)
         Assert.Equal(FullRow, Update("IE00B4L5Y983", "Borsa Italiana", "ETF"))
     End Sub
 
-    <Fact>
-    Public Sub EuronextBond()
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub EuronextBond(culture As String)
+        UseCulture(culture)
         sites.Add("Euronext", "XS1234567890", "EUROTLX", Bond)
         Assert.Equal({Nothing, 101.25, Time, 0.5 / 100, "N/D", 20000, 101.2, 101.3 / 101.2 - 1, 101.3, 30000, 1250000L,
                       "N/D", 100.75, 100.8, 101.6, "N/D", "N/D", 0.5, "N/D", Nothing}, Update("XS1234567890", "Euronext", "EUROTLX"))
     End Sub
 
-    <Fact>
-    Public Sub MorningstarFund()
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub MorningstarFund(culture As String)
+        UseCulture(culture)
         sites.Add("Morningstar", "F00000Y5W9", "", New Quote With {.Last = 12.34, .Variation = -1.25, .Time = Time})
         Assert.Equal({Nothing, 12.34, Date.Today, -1.25 / 100, "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D",
                       "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", Nothing}, Update("F00000Y5W9", "Morningstar", "FONDI"))
+
+        sites.Add("Morningstar", "F000000000", "", New Quote With {.Last = Double.NaN, .Variation = Double.NaN})
+        Sheet.Cells(2, 1) = Nothing
+        Assert.Equal({Nothing, "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D",
+                      "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", Nothing}, Update("F000000000", "Morningstar", "FONDI"))
     End Sub
 
-    <Fact>
-    Public Sub XeRate()
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub XeRate(culture As String)
+        UseCulture(culture)
         sites.Add("Xe", "EUR/USD", "", New Quote With {.Last = 1.084231, .Time = Time})
         Assert.Equal({Nothing, 1.084231, Time, "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D",
                       "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", Nothing}, Update("EUR/USD", "Xe", ""))
     End Sub
 
-    <Fact>
-    Public Sub InvestingIndexFromItsRowOfTheTable()
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub InvestingIndexFromItsRowOfTheTable(culture As String)
+        UseCulture(culture)
+        Dim noRows = Update("FTSE MIB", "Investing_IDX", "")
+        Assert.Equal({"E", "Strumento non trovato: FTSE MIB"}, {noRows(0), noRows(19)})
         sites.Add("Investing", "DAX", "indices", New Quote With {.Last = 18234.5, .MaxToday = 18300, .MinToday = 18100, .Variation = 0.2, .Time = Time})
         sites.Add("Investing", "FTSE MIB", "indices", New Quote With {.Last = 34500, .MaxToday = 34600, .MinToday = 34400, .Variation = -0.35, .Reference = 34621.2, .Time = Time})
         Assert.Equal({Nothing, 34500.0, Time, -0.35 / 100, "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", "N/D",
                       "N/D", "N/D", 34400.0, 34600.0, "N/D", "N/D", 0.5, "N/D", Nothing}, Update("FTSE MIB", "Investing_IDX", ""))
     End Sub
 
-    <Fact>
-    Public Sub InvestingExchangeRateFromItsRowOfTheTable()
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub InvestingExchangeRateFromItsRowOfTheTable(culture As String)
+        UseCulture(culture)
         sites.Add("Investing", "GBP/USD", "currencies", New Quote With {.Bid = 1.2712, .Ask = 1.2714, .MaxToday = 1.275, .MinToday = 1.27, .Time = Time})
         sites.Add("Investing", "EUR/USD", "currencies", New Quote With {.Bid = 1.0842, .Ask = 1.0844, .MaxToday = 1.086, .MinToday = 1.082, .Variation = 0.12, .Time = Time})
         Assert.Equal({Nothing, 1.0842, Time, 0.12 / 100, "N/D", "N/D", 1.0842, 1.0844 / 1.0842 - 1, 1.0844, "N/D", "N/D",
@@ -105,11 +134,12 @@ Public Class PricingTests
                      Update("EUR/USD", "Investing_EXCR", ""))
     End Sub
 
-    <Fact>
-    Public Sub YahooQuote()
-        sites.Add("Yahoo", "AVGO", "", New Quote With {.Last = 1234.56, .Reference = 1220, .Volume = 3000000, .MinToday = 1210.5, .MaxToday = 1240,
+    <Theory, InlineData("it-IT"), InlineData("en-US")>
+    Public Sub YahooQuote(culture As String)
+        UseCulture(culture)
+        sites.Add("Yahoo", "AVGO", "", New Quote With {.Last = 1234.56, .Reference = 1220, .Volume = 3000000000L, .MinToday = 1210.5, .MaxToday = 1240,
                   .MinYear = 800.1, .MaxYear = 1300, .Variation = 1.2, .Time = Time})
-        Assert.Equal({Nothing, 1234.56, "N/D", 1.2 / 100, "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", 3000000L,
+        Assert.Equal({Nothing, 1234.56, "N/D", 1.2 / 100, "N/D", "N/D", "N/D", "N/D", "N/D", "N/D", 3000000000L,
                       "N/D", 1220.0, 1210.5, 1240.0, 800.1, 1300.0, Math.Round((1234.56 - 1210.5) / (1240 - 1210.5), 2), Math.Round((1234.56 - 800.1) / (1300 - 800.1), 2), Nothing},
                      Update("AVGO", "Yahoo", ""))
     End Sub
@@ -130,6 +160,8 @@ Public Class PricingTests
         Dim unknown = Update("IT0005045270", "Borsa Italiana", "NASDAQ")
         Assert.Equal({"W", "Mercato/segmento sconosciuto"}, {unknown(0), unknown(19)})
         Assert.All(unknown.Skip(1).Take(18), Sub(v) Assert.Null(v))
+        Dim euronext = Update("XS1234567890", "Euronext", "EXTRAMOT")
+        Assert.Equal({"W", "Mercato/segmento sconosciuto"}, {euronext(0), euronext(19)})
     End Sub
 
     <Fact>

@@ -210,13 +210,14 @@ Public Class QuoteSites
     End Function
 
     ''' <summary>
-    ''' Morningstar's fund snapshot, Italian numbers: the NAV with its date, then the last change.
+    ''' Morningstar's fund snapshot, Italian numbers: the NAV with its date, then the last change. A
+    ''' figure that is NaN, or no time, is shown as "-".
     ''' </summary>
     Private Function Morningstar(q As Quote) As String
         Return "<html><body><table class=""snapshotTextColor snapshotTextFontStyle snapshotTable overviewKeyStatsTable"">" &
                "<tr><td class=""titleBarHeading"" colspan=""3"">Statistiche Principali</td></tr>" &
-               "<tr><td class=""line heading"">NAV<br /><span class=""heading"">" & q.Time.ToString("dd/MM/yyyy", Ita) & "</span></td><td class=""line""></td><td class=""line text"">EUR " & q.Last.ToString("0.00##", Ita) & "</td></tr>" &
-               "<tr><td class=""line heading"">Var.Ultima Quotazione</td><td class=""line""></td><td class=""line text"">" & q.Variation.ToString("0.00", Ita) & "%</td></tr>" &
+               "<tr><td class=""line heading"">NAV<br /><span class=""heading"">" & If(q.Time = Nothing, "-", q.Time.ToString("dd/MM/yyyy", Ita)) & "</span></td><td class=""line""></td><td class=""line text"">" & If(Double.IsNaN(q.Last), "-", "EUR " & q.Last.ToString("0.00##", Ita)) & "</td></tr>" &
+               "<tr><td class=""line heading"">Var.Ultima Quotazione</td><td class=""line""></td><td class=""line text"">" & If(Double.IsNaN(q.Variation), "-", q.Variation.ToString("0.00", Ita) & "%") & "</td></tr>" &
                "</table></body></html>"
     End Function
 
