@@ -81,7 +81,7 @@ Public Class MyRibbon
             While (iIndex <= iRangeWidth)
                 ' Only rows with a value in column 3 are fetched. A blank cell compares equal to
                 ' "" and is skipped.
-                If excelWS.Cells(iIndex, 3).value <> "" Then
+                If excelWS.Cells(iIndex, wlcolumns.CODICE_STRUMENTO).value <> "" Then
                     Pricing.Retrieve(iIndex)
                 End If
                 iIndex += 1
@@ -103,14 +103,14 @@ Public Class MyRibbon
 
             ' The provider is read from column 4 of the active cell's row. Only rows whose column
             ' 4 equals that value are fetched.
-            Dim providerName As String = excelWS.Cells(Globals.ThisAddIn.Application.ActiveCell.Row, 4).value
+            Dim providerName As String = excelWS.Cells(Globals.ThisAddIn.Application.ActiveCell.Row, wlcolumns.PROVIDER).value
 
             Dim iRangeWidth As Integer = excelWS.UsedRange.Rows.Count
 
             Dim iIndex As Integer = 2
             While (iIndex <= iRangeWidth)
-                If excelWS.Cells(iIndex, 4).value = providerName Then
-                    If excelWS.Cells(iIndex, 3).value <> "" Then
+                If excelWS.Cells(iIndex, wlcolumns.PROVIDER).value = providerName Then
+                    If excelWS.Cells(iIndex, wlcolumns.CODICE_STRUMENTO).value <> "" Then
                         Pricing.Retrieve(iIndex)
                     End If
                 End If
@@ -141,7 +141,7 @@ Public Class MyRibbon
         ' Every row in the range is visited, including hidden ones. Rows with an empty column 3
         ' are skipped.
         For i As Integer = rowStart To rowStop
-            If excelWS.Cells(i, 3).value <> "" Then
+            If excelWS.Cells(i, wlcolumns.CODICE_STRUMENTO).value <> "" Then
                 logger.Debug("Elaboro riga " & i)
                 Pricing.Retrieve(i)
                 logger.Debug("Riga " & i & " elaborata")
@@ -236,9 +236,8 @@ Public Class MyRibbon
         excelWS.Cells(1, wlcolumns.STOCASTICO_YEAR).value = "Oscillatore stocastico YTD"
         excelWS.Cells(1, wlcolumns.MESSAGGIO).value = "Messaggio"
 
-        ' Widths are set only for columns from DESCRIZIONE up to column 26. A header column placed
-        ' beyond 26 keeps Excel's default width.
-        For index As wlcolumns = wlcolumns.DESCRIZIONE To 26
+        ' Widths are set for the columns from DESCRIZIONE to MESSAGGIO.
+        For index As wlcolumns = wlcolumns.DESCRIZIONE To wlcolumns.MESSAGGIO
             Select Case index
                 Case wlcolumns.UPDATE_TIME, wlcolumns.DESCRIZIONE, wlcolumns.MESSAGGIO
                     excelWS.Columns(index).ColumnWidth = 30

@@ -20,7 +20,7 @@ Public Class Pricing
 
         ' These two header texts are the only check that the active sheet is a watchlist. If
         ' either differs, nothing is written to the sheet.
-        If tempsheet.Cells(1, 1).value = "Data/Ora aggiornamento" And tempsheet.Cells(1, wlcolumns.CODICE_STRUMENTO).value = "Codice strumento" Then
+        If tempsheet.Cells(1, wlcolumns.UPDATE_TIME).value = "Data/Ora aggiornamento" And tempsheet.Cells(1, wlcolumns.CODICE_STRUMENTO).value = "Codice strumento" Then
             If rownum > 1 Then
             If Not IsUpToDate(tempsheet.Cells(rownum, wlcolumns.UPDATE_TIME).value) Then
                 ' This clears every column from STATUS through MESSAGGIO inclusive, so anything
@@ -165,7 +165,7 @@ Public Class Pricing
                 Try
                     ' The earliest retry time is computed from column 1. If that value doesn't
                     ' parse, a generic message is written instead.
-                    tempsheet.Cells(rownum, wlcolumns.MESSAGGIO) = "Dato scaricato meno di 5 minuti fa. Attendere le " & Date.Parse(tempsheet.Cells(rownum, 1).value).AddMinutes(5)
+                    tempsheet.Cells(rownum, wlcolumns.MESSAGGIO) = "Dato scaricato meno di 5 minuti fa. Attendere le " & Date.Parse(tempsheet.Cells(rownum, wlcolumns.UPDATE_TIME).value).AddMinutes(5)
 
                 Catch ex As Exception
                     tempsheet.Cells(rownum, wlcolumns.MESSAGGIO) = "Dato scaricato meno di 5 minuti fa. Attendere le 5 minuti tra una ricerca e l'altra"
