@@ -100,7 +100,7 @@ Public Class BorsaItaliana_BONDS
             ' through ServicePointManager in the process to TLS 1.2.
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             Dim document As HtmlDocument = htmlWeb.Load(url)
-            Dim contanti As Integer = 1
+            Dim contatore As Integer = 1
             Dim nodotitolo As String = ""
             Dim nodovalore As String = ""
 
@@ -109,7 +109,7 @@ Public Class BorsaItaliana_BONDS
             ' after it. A failure here reaches the outer Catch and only sets returnMessage.
             Dim nodes As HtmlNodeCollection = document.DocumentNode.SelectNodes("//table[@class='m-table -clear-m']//tr/td")
             For Each node As HtmlNode In nodes
-                If contanti Mod 2 = 1 Then
+                If contatore Mod 2 = 1 Then
                     nodotitolo = node.InnerText.Trim
                 Else
                     nodovalore = node.InnerText.Trim
@@ -119,14 +119,14 @@ Public Class BorsaItaliana_BONDS
                         ' Keys are upper-cased, so every lookup below must use the upper-case
                         ' label text.
                         ht.Add(nodotitolo.ToUpper, nodovalore)
-                        logger.Debug("Nodo -> " + contanti.ToString + " - Chiave -> " + nodotitolo + " - Valore -> " + nodovalore)
-                        Console.WriteLine("Nodo -> " + contanti.ToString + " - Chiave -> " + nodotitolo + " - Valore -> " + nodovalore)
+                        logger.Debug("Nodo -> " + contatore.ToString + " - Chiave -> " + nodotitolo + " - Valore -> " + nodovalore)
+                        Console.WriteLine("Nodo -> " + contatore.ToString + " - Chiave -> " + nodotitolo + " - Valore -> " + nodovalore)
                     Catch
 
                     End Try
                 End If
 
-                contanti += 1
+                contatore += 1
 
             Next
 

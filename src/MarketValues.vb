@@ -378,16 +378,16 @@ Public Class Yahoo
         Try
             Dim dr As String = doc.DocumentNode.SelectSingleNode("//fin-streamer[@data-field='regularMarketDayRange']").InnerText
             Console.WriteLine(dr)
-            ' Splits "low - high" on the hyphen, so aa(0) is the day's low and aa(1) the high. A
+            ' Splits "low - high" on the hyphen, so bounds(0) is the day's low and bounds(1) the high. A
             ' failed high parse is ignored and leaves 0.0.
-            Dim aa As String() = dr.Split("-"c)
+            Dim bounds As String() = dr.Split("-"c)
             Try
-                mintoday = Double.Parse(aa(0).Trim.Replace(",", "").Replace(".", ","), Italian)
+                mintoday = Double.Parse(bounds(0).Trim.Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
                 returncode = 0
             End Try
             Try
-                maxToday = Double.Parse(aa(1).Trim.Replace(",", "").Replace(".", ","), Italian)
+                maxToday = Double.Parse(bounds(1).Trim.Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
             End Try
             Console.WriteLine(mintoday)
@@ -401,14 +401,14 @@ Public Class Yahoo
             Console.WriteLine(yr)
             ' Same low/high split for the 52-week range; a failed high parse leaves maxyear at its
             ' default.
-            Dim aa As String() = yr.Split("-"c)
+            Dim bounds As String() = yr.Split("-"c)
             Try
-                minyear = Double.Parse(aa(0).Trim.Replace(",", "").Replace(".", ","), Italian)
+                minyear = Double.Parse(bounds(0).Trim.Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
                 returncode = 0
             End Try
             Try
-                maxyear = Double.Parse(aa(1).Trim.Replace(",", "").Replace(".", ","), Italian)
+                maxyear = Double.Parse(bounds(1).Trim.Replace(",", "").Replace(".", ","), Italian)
             Catch ex As Exception
             End Try
             Console.WriteLine(minyear)

@@ -56,13 +56,13 @@ Public Class MorningStar
             Dim Web As New HtmlWeb
 
             ' MarketCode is the id the snapshot page expects and is put into the query as is.
-            Dim wristr As String = "https://www.morningstar.it/it/funds/snapshot/snapshot.aspx?id=" & MarketCode
+            Dim url As String = "https://www.morningstar.it/it/funds/snapshot/snapshot.aspx?id=" & MarketCode
 
 
             ' This setting is process-wide and must be in place before Web.Load opens the
             ' connection. It also applies to every later request made in the process.
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-            Dim Doc As HtmlDocument = Web.Load(wristr)
+            Dim Doc As HtmlDocument = Web.Load(url)
 
             ' Each field has its own Try. A missing node (Nothing from SelectSingleNode) or
             ' unparsable text then loses only that field, not the others.

@@ -74,11 +74,11 @@ Public Class MyRibbon
             ' This is a row count, not a last-row index. It matches the last used row only while
             ' the used range starts at row 1, which the header row written by Button1_Click
             ' ensures.
-            Dim iRangeWidth As Integer = excelWS.UsedRange.Rows.Count
+            Dim iRowCount As Integer = excelWS.UsedRange.Rows.Count
 
             ' Starts at 2 to skip the header row.
             Dim iIndex As Integer = 2
-            While (iIndex <= iRangeWidth)
+            While (iIndex <= iRowCount)
                 ' Only rows with a value in column 3 are fetched. A blank cell compares equal to
                 ' "" and is skipped.
                 If excelWS.Cells(iIndex, wlcolumns.CODICE_STRUMENTO).value <> "" Then
@@ -105,10 +105,10 @@ Public Class MyRibbon
             ' 4 equals that value are fetched.
             Dim providerName As String = excelWS.Cells(Globals.ThisAddIn.Application.ActiveCell.Row, wlcolumns.PROVIDER).value
 
-            Dim iRangeWidth As Integer = excelWS.UsedRange.Rows.Count
+            Dim iRowCount As Integer = excelWS.UsedRange.Rows.Count
 
             Dim iIndex As Integer = 2
-            While (iIndex <= iRangeWidth)
+            While (iIndex <= iRowCount)
                 If excelWS.Cells(iIndex, wlcolumns.PROVIDER).value = providerName Then
                     If excelWS.Cells(iIndex, wlcolumns.CODICE_STRUMENTO).value <> "" Then
                         Pricing.Retrieve(iIndex)
