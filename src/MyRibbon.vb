@@ -48,12 +48,8 @@ Public Class MyRibbon
     End Sub
 
     Public Sub Button2_Click(ByVal control As Microsoft.Office.Core.IRibbonControl)
-        Dim excelWb As Excel.Workbook
-        Dim excelWS As Excel.Worksheet
         Dim rowSelect As Integer
 
-        excelWb = Globals.ThisAddIn.Application.ActiveWorkbook
-        excelWS = excelWb.ActiveSheet
         ' Only the active cell's row is used, even when several rows are selected.
         rowSelect = Globals.ThisAddIn.Application.ActiveCell.Row
 
@@ -65,10 +61,8 @@ Public Class MyRibbon
         'Inserisco controllo su presenza di foglio di lavoro
         Dim result As DialogResult = MessageBox.Show("Vuoi elaborare tutti gli strumenti?", "MarketValues", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
         If result = DialogResult.Yes Then
-            Dim excelWb As Excel.Workbook
             Dim excelWS As Excel.Worksheet
 
-            excelWb = Globals.ThisAddIn.Application.ActiveWorkbook
             excelWS = Globals.ThisAddIn.Application.ActiveSheet
 
             ' This is a row count, not a last-row index. It matches the last used row only while
@@ -95,10 +89,8 @@ Public Class MyRibbon
         'Inserisco controllo su presenza di foglio di lavoro
         Dim result As DialogResult = MessageBox.Show("Vuoi elaborare tutti gli strumenti associati al provider attualmente selezionato?", "MarketValues", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
         If result = DialogResult.Yes Then
-            Dim excelWb As Excel.Workbook
             Dim excelWS As Excel.Worksheet
 
-            excelWb = Globals.ThisAddIn.Application.ActiveWorkbook
             excelWS = Globals.ThisAddIn.Application.ActiveSheet
 
             ' The provider is read from column 4 of the active cell's row. Only rows whose column
@@ -123,12 +115,10 @@ Public Class MyRibbon
 
     Sub Button7_Click(control As IRibbonControl)
         Dim logger As ILog = LogManager.GetLogger("")
-        Dim excelWb As Excel.Workbook
         Dim excelWS As Excel.Worksheet
         Dim rowStart As Integer
         Dim rowStop As Integer
 
-        excelWb = Globals.ThisAddIn.Application.ActiveWorkbook
         excelWS = Globals.ThisAddIn.Application.ActiveSheet
 
         ' For a multi-area selection, Rows refers to the first area only, so the other areas are
@@ -274,46 +264,38 @@ Public Class MyRibbon
     ''' Each call builds a new Bitmap from the resource image.
     ''' </summary>
     Function GetImage_Add(ByVal control As Office.IRibbonControl) As Bitmap
-        Dim bm As New Bitmap(My.Resources.Add)
-        Return bm
+        Return New Bitmap(My.Resources.Add)
     End Function
 
     Function GetImage_Info(ByVal control As Office.IRibbonControl) As Bitmap
-        Dim bm As New Bitmap(My.Resources.Info)
-        Return bm
+        Return New Bitmap(My.Resources.Info)
     End Function
 
     Function GetImage_Help(ByVal control As Office.IRibbonControl) As Bitmap
-        Dim bm As New Bitmap(My.Resources.Help)
-        Return bm
+        Return New Bitmap(My.Resources.Help)
     End Function
 
     ''' <summary>
     ''' Reuses the Help resource, so both help buttons show the same icon.
     ''' </summary>
     Function GetImage_Help2(ByVal control As Office.IRibbonControl) As Bitmap
-        Dim bm As New Bitmap(My.Resources.Help)
-        Return bm
+        Return New Bitmap(My.Resources.Help)
     End Function
 
     Function GetImage_DownloadOne(ByVal control As Office.IRibbonControl) As Bitmap
-        Dim bm As New Bitmap(My.Resources.DownloadOne)
-        Return bm
+        Return New Bitmap(My.Resources.DownloadOne)
     End Function
 
     Function GetImage_DownloadAll(ByVal control As Office.IRibbonControl) As Bitmap
-        Dim bm As New Bitmap(My.Resources.DownloadAll)
-        Return bm
+        Return New Bitmap(My.Resources.DownloadAll)
     End Function
 
     Function GetImage_DownloadSelected(ByVal control As Office.IRibbonControl) As Bitmap
-        Dim bm As New Bitmap(My.Resources.DownloadSelected)
-        Return bm
+        Return New Bitmap(My.Resources.DownloadSelected)
     End Function
 
     Function GetImage_DownloadProvider(ByVal control As Office.IRibbonControl) As Bitmap
-        Dim bm As New Bitmap(My.Resources.DownloadProvider)
-        Return bm
+        Return New Bitmap(My.Resources.DownloadProvider)
     End Function
 
     Private Shared Function GetResourceText(ByVal resourceName As String) As String

@@ -10,7 +10,6 @@ Public Class Pricing
     Public Shared Sub Retrieve(ByVal rownum As Integer)
         Dim mktValue As IMarketValues = Nothing
 
-        Dim tmpbook As Microsoft.Office.Interop.Excel.Workbook = Globals.ThisAddIn.Application.ActiveWorkbook
         Dim tempsheet As Microsoft.Office.Interop.Excel.Worksheet = Globals.ThisAddIn.Application.ActiveSheet
         ' An empty cell comes back as Nothing. In Select Case that compares equal to "", so an
         ' empty provider ends in "Provider sconosciuto".
@@ -105,8 +104,7 @@ Public Class Pricing
                     If mktValue.GetBidPrice > 0 And mktValue.GetAskPrice > 0 Then
                         Try
                             ' Example: bid 100 and ask 100.5 give 100.5 / 100 - 1 = 0.005.
-                            Dim tmpVal As Double = mktValue.GetAskPrice / mktValue.GetBidPrice - 1
-                            tempsheet.Cells(rownum, wlcolumns.SPREAD) = tmpVal
+                            tempsheet.Cells(rownum, wlcolumns.SPREAD) = mktValue.GetAskPrice / mktValue.GetBidPrice - 1
 
                         Catch ex As Exception
                         End Try
