@@ -31,7 +31,7 @@ Public Class BorsaItaliana_EQUITIES
     Private lastdatetime As DateTime
     Private OfficialPrice As Double
     Private Variation As Double
-    Private returnMessage As String = [String].Empty
+    Private returnMessage As String = String.Empty
 
 
     'Questi valori servono a controllare se il provider supporta o meno quel determinato valore

@@ -89,41 +89,41 @@ Public Class Investing_IDX
         ' values: name, last, high, low, an unread cell at i+4, percent change and time. A row
         ' with a blank cell puts every later row out of step.
         For i As Integer = 0 To filteredValues.Count - 1 Step 7
-            If UCase(MarketCode) = UCase(filteredValues.Item(i).ToString.Trim) Then
+            If UCase(MarketCode) = UCase(filteredValues.Item(i).Trim) Then
                 result = True
-                Console.WriteLine(i & " Indice -> " & filteredValues.Item(i).ToString)
-                Console.WriteLine(i & " Last   -> " & filteredValues.Item(i + 1).ToString)
+                Console.WriteLine(i & " Indice -> " & filteredValues.Item(i))
+                Console.WriteLine(i & " Last   -> " & filteredValues.Item(i + 1))
                 Try
                     ' Thousands commas are removed and the dot becomes a comma, so "4,512.30"
                     ' becomes "4512,30", which Double.Parse reads in the Italian format. Any
                     ' failure leaves 0.0.
-                    lastPrice = Double.Parse(filteredValues.Item(i + 1).ToString.Replace(",", "").Replace(".", ","), Italian)
+                    lastPrice = Double.Parse(filteredValues.Item(i + 1).Replace(",", "").Replace(".", ","), Italian)
                 Catch ex As Exception
                     lastPrice = 0.0
                 End Try
 
-                Console.WriteLine(i & " High   -> " & filteredValues.Item(i + 2).ToString)
+                Console.WriteLine(i & " High   -> " & filteredValues.Item(i + 2))
                 Try
-                    maxToday = Double.Parse(filteredValues.Item(i + 2).ToString.Replace(",", "").Replace(".", ","), Italian)
+                    maxToday = Double.Parse(filteredValues.Item(i + 2).Replace(",", "").Replace(".", ","), Italian)
                 Catch ex As Exception
                     maxToday = 0.0
                 End Try
 
-                Console.WriteLine(i & " Low -   > " & filteredValues.Item(i + 3).ToString)
+                Console.WriteLine(i & " Low -   > " & filteredValues.Item(i + 3))
                 Try
-                    mintoday = Double.Parse(filteredValues.Item(i + 3).ToString.Replace(",", "").Replace(".", ","), Italian)
+                    mintoday = Double.Parse(filteredValues.Item(i + 3).Replace(",", "").Replace(".", ","), Italian)
                 Catch ex As Exception
                     mintoday = 0.0
                 End Try
 
-                Console.WriteLine(i & " var(%) -> " & filteredValues.Item(i + 5).ToString)
+                Console.WriteLine(i & " var(%) -> " & filteredValues.Item(i + 5))
                 Try
-                    Variation = Double.Parse(filteredValues.Item(i + 5).ToString.Replace(",", "").Replace(".", ",").Replace("+", "").Replace("%", ""), Italian)
+                    Variation = Double.Parse(filteredValues.Item(i + 5).Replace(",", "").Replace(".", ",").Replace("+", "").Replace("%", ""), Italian)
                 Catch ex As Exception
                     Variation = 0.0
                 End Try
 
-                Console.WriteLine(i & " Time   -> " & filteredValues.Item(i + 6).ToString)
+                Console.WriteLine(i & " Time   -> " & filteredValues.Item(i + 6))
 
                 ' The third character tells the two time formats apart: "/" for a day/month date,
                 ' ":" for a time of day. Any other shape leaves lastdatetime at its default.
